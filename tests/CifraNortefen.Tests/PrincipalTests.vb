@@ -72,6 +72,18 @@ Public Class PrincipalTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub FirmarYCifrarPasaAErroresElArchivoQueFalla()
+        PrepararFirma(True)
+        Directory.CreateDirectory(Ruta("Cifrados", "informe.pdf.cms"))
+
+        Assert.EndsWith("Archivos Erróneos: 1", Pulsar(formulario.Button2))
+
+        Assert.Equal("informe.pdf", File.ReadAllText(Ruta("Errores", "informe.pdf")))
+        Assert.False(File.Exists(Ruta("Pendientes", "informe.pdf")))
+        Assert.Contains("File Name: informe.pdf", File.ReadAllText(Ruta("Log_ErroresCF.txt")))
+    End Sub
+
     <Theory>
     <InlineData(False, "secreto", "Llave pública de Nortefen no encontrada.")>
     <InlineData(True, "", "Por favor carge la llave privada y el password.")>
