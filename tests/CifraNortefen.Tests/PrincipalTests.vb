@@ -99,15 +99,13 @@ Public Class PrincipalTests
     End Sub
 
     Private Sub PrepararFirma(ByVal conLlavePublica As Boolean)
-        Directory.CreateDirectory(Ruta("KeyStore", "PrivateKey"))
-        Directory.CreateDirectory(Ruta("KeyStore", "NortefenPublic"))
-        Directory.CreateDirectory(Ruta("Pendientes"))
+        Abrir(Proteger(Configuracion))
         File.Copy(Path.Combine(RutaDatos, "firmante.p12"), Ruta("KeyStore", "PrivateKey", "firmante.p12"))
         If conLlavePublica Then File.WriteAllBytes(Ruta("KeyStore", "NortefenPublic", "Nortefen.cer"), LlaveNortefen().Export(X509ContentType.Cert))
+        Directory.CreateDirectory(Ruta("Pendientes"))
         For Each archivo As String In Pendientes
             File.WriteAllText(Ruta("Pendientes", archivo), archivo)
         Next
-        Abrir(Proteger(Configuracion))
     End Sub
 
     Private Sub Abrir(ByVal linea As String)
