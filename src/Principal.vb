@@ -41,16 +41,16 @@ Public Class Principal
         End If
 
         Dim contenido As String = Nothing
-        Dim sr As New StreamReader(Path.Combine(RutaArchivos, ArchivoConfiguracion))
-        Do While (InlineAssignHelper(cadena, sr.ReadLine())) IsNot Nothing
-            If Not cadena.Trim.Equals("") Then
-                contenido = DesencriptarString(cadena)
-                Dim arrConfig As String() = System.Text.RegularExpressions.Regex.Split(contenido, "<Param>")
-                TextBox2.Text = arrConfig(0).Split("=")(1).Trim
-                TextBox1.Text = arrConfig(1).Split("=")(1).Trim
-            End If
-        Loop
-        sr.Close()
+        Using sr As New StreamReader(Path.Combine(RutaArchivos, ArchivoConfiguracion))
+            Do While (InlineAssignHelper(cadena, sr.ReadLine())) IsNot Nothing
+                If Not cadena.Trim.Equals("") Then
+                    contenido = DesencriptarString(cadena)
+                    Dim arrConfig As String() = System.Text.RegularExpressions.Regex.Split(contenido, "<Param>")
+                    TextBox2.Text = arrConfig(0).Split("=")(1).Trim
+                    TextBox1.Text = arrConfig(1).Split({"="c}, 2)(1).Trim
+                End If
+            Loop
+        End Using
 
         'Se vuelve a grabar la configuración con la protección del usuario actual
         If contenido IsNot Nothing Then
@@ -79,15 +79,15 @@ Public Class Principal
 
             'Grabamos en el archivo las 2 credenciales
             If Not File.Exists(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion)) Then File.Create(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion))
-            Dim sr As New StreamReader(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion))
-            Do While (InlineAssignHelper(cadena, sr.ReadLine())) IsNot Nothing
-                If Not cadena.Trim.Equals("") Then
-                    arrConfig = System.Text.RegularExpressions.Regex.Split(DesencriptarString(cadena), "<Param>")
-                    KeyName = arrConfig(0).Split("=")(1)
-                    KeyPass = arrConfig(1).Split("=")(1)
-                End If
-            Loop
-            sr.Close()
+            Using sr As New StreamReader(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion))
+                Do While (InlineAssignHelper(cadena, sr.ReadLine())) IsNot Nothing
+                    If Not cadena.Trim.Equals("") Then
+                        arrConfig = System.Text.RegularExpressions.Regex.Split(DesencriptarString(cadena), "<Param>")
+                        KeyName = arrConfig(0).Split("=")(1)
+                        KeyPass = arrConfig(1).Split({"="c}, 2)(1)
+                    End If
+                Loop
+            End Using
             Dim sw As New StreamWriter(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion), False)
             sw.WriteLine(EncriptarString("KeyName=" & fileNamePv & "<Param>" & "KeyPass=" & KeyPass))
             sw.Close()
@@ -124,15 +124,15 @@ Public Class Principal
         If Not File.Exists(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion)) Then Exit Sub
 
         'Read Config
-        Dim sr As New StreamReader(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion))
-        Do While (InlineAssignHelper(cadena, sr.ReadLine())) IsNot Nothing
-            If Not cadena.Trim.Equals("") Then
-                arrConfig = System.Text.RegularExpressions.Regex.Split(DesencriptarString(cadena), "<Param>")
-                KeyName = arrConfig(0).Split("=")(1)
-                KeyPass = arrConfig(1).Split("=")(1)
-            End If
-        Loop
-        sr.Close()
+        Using sr As New StreamReader(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion))
+            Do While (InlineAssignHelper(cadena, sr.ReadLine())) IsNot Nothing
+                If Not cadena.Trim.Equals("") Then
+                    arrConfig = System.Text.RegularExpressions.Regex.Split(DesencriptarString(cadena), "<Param>")
+                    KeyName = arrConfig(0).Split("=")(1)
+                    KeyPass = arrConfig(1).Split({"="c}, 2)(1)
+                End If
+            Loop
+        End Using
 
         If Not KeyPass.Equals(TextBox1.Text.Trim) Then
             Dim sw As New StreamWriter(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion), False)
@@ -284,7 +284,7 @@ Public Class Principal
         Else
             Dim sAux As String
 
-            Dim buff() As Byte = UnicodeEncoding.ASCII.GetBytes(texto)
+            Dim buff() As Byte = UnicodeEncoding.UTF8.GetBytes(texto)
 
             sAux = Convert.ToBase64String(ProtectedData.Protect(buff, Nothing, DataProtectionScope.CurrentUser))
             EncriptarString = sAux
@@ -300,7 +300,7 @@ Public Class Principal
         Else
             Dim buff() As Byte = Convert.FromBase64String(texto)
             Try
-                DesencriptarString = UnicodeEncoding.ASCII.GetString(ProtectedData.Unprotect(buff, Nothing, DataProtectionScope.CurrentUser))
+                DesencriptarString = UnicodeEncoding.UTF8.GetString(ProtectedData.Unprotect(buff, Nothing, DataProtectionScope.CurrentUser))
             Catch ex As CryptographicException
                 'Configuración grabada con el formato anterior
                 DesencriptarString = DesencriptarStringAnterior(texto)

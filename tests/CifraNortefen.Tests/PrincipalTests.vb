@@ -27,17 +27,19 @@ Public Class PrincipalTests
     End Sub
 
     <Theory>
-    <InlineData(False)>
-    <InlineData(True)>
-    Public Sub AlIniciarCreaLasCarpetasYMuestraLaConfiguracion(ByVal formatoAnterior As Boolean)
-        Abrir(If(formatoAnterior, CifrarFormatoAnterior(Configuracion), Proteger(Configuracion)))
+    <InlineData(False, "secreto")>
+    <InlineData(True, "secreto")>
+    <InlineData(False, "contraseña")>
+    Public Sub AlIniciarCreaLasCarpetasYMuestraLaConfiguracion(ByVal formatoAnterior As Boolean, ByVal password As String)
+        Dim ConfiguracionGuardada As String = "KeyName=firmante.p12<Param>KeyPass=" & password
+        Abrir(If(formatoAnterior, CifrarFormatoAnterior(ConfiguracionGuardada), Proteger(ConfiguracionGuardada)))
 
         For Each carpeta As String In {"Cifrados", "Errores", "Procesados", Path.Combine("KeyStore", "PrivateKey"), Path.Combine("KeyStore", "NortefenPublic")}
             Assert.True(Directory.Exists(Ruta(carpeta)), carpeta)
         Next
         Assert.Equal("firmante.p12", formulario.TextBox2.Text)
-        Assert.Equal("secreto", formulario.TextBox1.Text)
-        Assert.Equal(Configuracion, LeerConfiguracion())
+        Assert.Equal(password, formulario.TextBox1.Text)
+        Assert.Equal(ConfiguracionGuardada, LeerConfiguracion())
     End Sub
 
     <Fact>
@@ -143,12 +145,12 @@ Public Class PrincipalTests
     End Function
 
     Private Function Proteger(ByVal texto As String) As String
-        Return Convert.ToBase64String(ProtectedData.Protect(Encoding.ASCII.GetBytes(texto), Nothing, DataProtectionScope.CurrentUser))
+        Return Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(texto), Nothing, DataProtectionScope.CurrentUser))
     End Function
 
     Private Function LeerConfiguracion() As String
         Dim linea As String = File.ReadAllLines(Ruta("ocConfigCF.txt"))(0)
-        Return Encoding.ASCII.GetString(ProtectedData.Unprotect(Convert.FromBase64String(linea), Nothing, DataProtectionScope.CurrentUser))
+        Return Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(linea), Nothing, DataProtectionScope.CurrentUser))
     End Function
 
     'Configuración grabada como la grababan las versiones anteriores, con la clave del formulario
