@@ -148,13 +148,13 @@ Public Class Principal
                 Dim mCertSigner As X509Certificate2 = GetSignerCert(KeyName, KeyPass)
                 Dim mCertRecipient As X509Certificate2 = GetRecipientCert()
 
-                Dim ptdirPathDirectory As New DirectoryInfo(Path.Combine(RutaArchivos, Me.ArchivosPendientes))
-                Dim succesProcesed As Integer = 0
+                Dim directorioPendientes As New DirectoryInfo(Path.Combine(RutaArchivos, Me.ArchivosPendientes))
+                Dim successProcessed As Integer = 0
                 Dim wrongProcessed As Integer = 0
 
-                Dim InstancesOrrucrence As String() = {"*.paq", "*.xlsx", "*.xls", "*.dat", "*.pak", "*.pdf"}
-                For Each instance As String In InstancesOrrucrence
-                    For Each archivo As FileInfo In ptdirPathDirectory.GetFiles(instance)
+                Dim Extensiones As String() = {"*.paq", "*.xlsx", "*.xls", "*.dat", "*.pak", "*.pdf"}
+                For Each extension As String In Extensiones
+                    For Each archivo As FileInfo In directorioPendientes.GetFiles(extension)
                         Try
 
                             'CIFRAR
@@ -165,7 +165,7 @@ Public Class Principal
                             File.Copy(archivo.DirectoryName & "\" & archivo.Name, Path.Combine(RutaArchivos, Me.ArchivosOk).ToString & archivo.Name, True)
                             File.Delete(archivo.DirectoryName & "\" & archivo.Name)
 
-                            succesProcesed += 1
+                            successProcessed += 1
                             'Coloco los archivos procesados
 
                         Catch ex As Exception
@@ -191,7 +191,7 @@ Public Class Principal
 
                 Next
                 MessageBox.Show("El proceso ha finalizado." & Environment.NewLine &
-                                "Archivos Procesados Exitosamente: " & succesProcesed.ToString() & Environment.NewLine &
+                                "Archivos Procesados Exitosamente: " & successProcessed.ToString() & Environment.NewLine &
                                 "Archivos Erróneos: " & wrongProcessed.ToString())
 
             Catch ex As Exception
