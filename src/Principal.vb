@@ -75,7 +75,7 @@ Public Class Principal
             fileNamePv = OpenFileDialog1.SafeFileName
             TextBox1.Text = ""
 
-            File.Copy(OpenFileDialog1.FileName, Path.Combine(RutaArchivos, mIruta).ToString & fileNamePv, True)
+            File.Copy(OpenFileDialog1.FileName, Path.Combine(RutaArchivos, mIruta) & fileNamePv, True)
 
             'Grabamos en el archivo las 2 credenciales
             If Not File.Exists(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion)) Then File.Create(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion))
@@ -136,7 +136,7 @@ Public Class Principal
 
         If Not KeyPass.Equals(TextBox1.Text.Trim) Then
             Dim sw As New StreamWriter(Path.Combine(RutaArchivos, Me.ArchivoConfiguracion), False)
-            sw.WriteLine(EncriptarString(Convert.ToString("KeyName=") & KeyName & "<Param>" & "KeyPass=" & TextBox1.Text))
+            sw.WriteLine(EncriptarString("KeyName=" & KeyName & "<Param>" & "KeyPass=" & TextBox1.Text))
             sw.Close()
             KeyPass = TextBox1.Text.Trim
         End If
@@ -161,8 +161,8 @@ Public Class Principal
                             Dim documento As Byte() = File.ReadAllBytes(archivo.DirectoryName & "\" & archivo.Name)
                             Dim documentofirmado As Byte() = SignMsg(documento, mCertSigner, False)
                             Dim documentocifradofirmado As Byte() = EncryptMsg(documentofirmado, mCertRecipient)
-                            File.WriteAllBytes(Path.Combine(RutaArchivos, Me.Cifrados).ToString & archivo.Name & ".cms", documentocifradofirmado)
-                            File.Copy(archivo.DirectoryName & "\" & archivo.Name, Path.Combine(RutaArchivos, Me.ArchivosOk).ToString & archivo.Name, True)
+                            File.WriteAllBytes(Path.Combine(RutaArchivos, Me.Cifrados) & archivo.Name & ".cms", documentocifradofirmado)
+                            File.Copy(archivo.DirectoryName & "\" & archivo.Name, Path.Combine(RutaArchivos, Me.ArchivosOk) & archivo.Name, True)
                             File.Delete(archivo.DirectoryName & "\" & archivo.Name)
 
                             successProcessed += 1
@@ -171,7 +171,7 @@ Public Class Principal
                         Catch ex As Exception
                             'Coloco los archivos con errores
                             If Not File.Exists(Path.Combine(RutaArchivos, Me.ArchivoErrores)) Then File.Create(Path.Combine(RutaArchivos, Me.ArchivoErrores)).Close()
-                            File.Copy(archivo.DirectoryName & "\" & archivo.Name, Path.Combine(RutaArchivos, Me.ArchivosErrores).ToString & archivo.Name, True)
+                            File.Copy(archivo.DirectoryName & "\" & archivo.Name, Path.Combine(RutaArchivos, Me.ArchivosErrores) & archivo.Name, True)
                             File.Delete(archivo.DirectoryName & "\" & archivo.Name)
                             wrongProcessed += 1
 
@@ -222,13 +222,13 @@ Public Class Principal
     End Sub
 
     Public Function GetSignerCert(ByVal archivo As String, passkey As String) As X509Certificate2
-        Dim certificado As String = Path.Combine(RutaArchivos, mIruta).ToString & archivo
+        Dim certificado As String = Path.Combine(RutaArchivos, mIruta) & archivo
         Dim x509FromPfx = New X509Certificate2(certificado, passkey)
         Return x509FromPfx
     End Function
 
     Public Function GetRecipientCert() As X509Certificate2
-        Dim certificado As String = Path.Combine(RutaArchivos, mIrutaNortefen).ToString & Me.LlavePublicaNortefen
+        Dim certificado As String = Path.Combine(RutaArchivos, mIrutaNortefen) & Me.LlavePublicaNortefen
         Dim x509fromcert = New X509Certificate2(certificado)
         Return x509fromcert
     End Function
@@ -268,7 +268,7 @@ Public Class Principal
         If Not My.Computer.FileSystem.DirectoryExists(Path.Combine(RutaArchivos, Me.Cifrados)) Then My.Computer.FileSystem.CreateDirectory(Path.Combine(RutaArchivos, Me.Cifrados))
         If Not My.Computer.FileSystem.DirectoryExists(Path.Combine(RutaArchivos, Me.ArchivosErrores)) Then My.Computer.FileSystem.CreateDirectory(Path.Combine(RutaArchivos, Me.ArchivosErrores))
         If Not My.Computer.FileSystem.DirectoryExists(Path.Combine(RutaArchivos, Me.ArchivosOk)) Then My.Computer.FileSystem.CreateDirectory(Path.Combine(RutaArchivos, Me.ArchivosOk))
-        If Not My.Computer.FileSystem.DirectoryExists(Path.Combine(RutaArchivos, Me.mIruta)) Then My.Computer.FileSystem.CreateDirectory(Path.Combine(RutaArchivos.ToString, Me.mIruta.ToString))
+        If Not My.Computer.FileSystem.DirectoryExists(Path.Combine(RutaArchivos, Me.mIruta)) Then My.Computer.FileSystem.CreateDirectory(Path.Combine(RutaArchivos, Me.mIruta))
         If Not My.Computer.FileSystem.DirectoryExists(Path.Combine(RutaArchivos, Me.mIrutaNortefen)) Then My.Computer.FileSystem.CreateDirectory(Path.Combine(RutaArchivos, Me.mIrutaNortefen))
 
     End Sub
