@@ -223,14 +223,12 @@ Public Class Principal
 
     Public Function GetSignerCert(ByVal archivo As String, passkey As String) As X509Certificate2
         Dim certificado As String = Path.Combine(RutaArchivos, mIruta) & archivo
-        Dim x509FromPfx = New X509Certificate2(certificado, passkey)
-        Return x509FromPfx
+        Return New X509Certificate2(certificado, passkey)
     End Function
 
     Public Function GetRecipientCert() As X509Certificate2
         Dim certificado As String = Path.Combine(RutaArchivos, mIrutaNortefen) & Me.LlavePublicaNortefen
-        Dim x509fromcert = New X509Certificate2(certificado)
-        Return x509fromcert
+        Return New X509Certificate2(certificado)
     End Function
 
     Public Function SignMsg(Message As Byte(), SignerCertificate As X509Certificate2, Detached As Boolean) As Byte()
@@ -282,12 +280,9 @@ Public Class Principal
             EncriptarString = ""
 
         Else
-            Dim sAux As String
-
             Dim buff() As Byte = UnicodeEncoding.UTF8.GetBytes(texto)
 
-            sAux = Convert.ToBase64String(ProtectedData.Protect(buff, Nothing, DataProtectionScope.CurrentUser))
-            EncriptarString = sAux
+            EncriptarString = Convert.ToBase64String(ProtectedData.Protect(buff, Nothing, DataProtectionScope.CurrentUser))
         End If
 
     End Function
@@ -314,7 +309,6 @@ Public Class Principal
             DesencriptarStringAnterior = ""
 
         Else
-            Dim sAux As String
             des.Key = hashmd5.ComputeHash((New UnicodeEncoding).GetBytes(myKey))
 
             des.Mode = CipherMode.ECB
@@ -323,9 +317,7 @@ Public Class Principal
 
             Dim buff() As Byte = Convert.FromBase64String(texto)
 
-            sAux = UnicodeEncoding.ASCII.GetString(encrypt.TransformFinalBlock(buff, 0, buff.Length))
-
-            DesencriptarStringAnterior = sAux
+            DesencriptarStringAnterior = UnicodeEncoding.ASCII.GetString(encrypt.TransformFinalBlock(buff, 0, buff.Length))
         End If
     End Function
 
