@@ -280,7 +280,7 @@ Public Class Principal
             EncriptarString = ""
 
         Else
-            Dim buff() As Byte = UnicodeEncoding.UTF8.GetBytes(texto)
+            Dim buff() As Byte = Encoding.UTF8.GetBytes(texto)
 
             EncriptarString = Convert.ToBase64String(ProtectedData.Protect(buff, Nothing, DataProtectionScope.CurrentUser))
         End If
@@ -295,7 +295,7 @@ Public Class Principal
         Else
             Dim buff() As Byte = Convert.FromBase64String(texto)
             Try
-                DesencriptarString = UnicodeEncoding.UTF8.GetString(ProtectedData.Unprotect(buff, Nothing, DataProtectionScope.CurrentUser))
+                DesencriptarString = Encoding.UTF8.GetString(ProtectedData.Unprotect(buff, Nothing, DataProtectionScope.CurrentUser))
             Catch ex As CryptographicException
                 'Configuración grabada con el formato anterior
                 DesencriptarString = DesencriptarStringAnterior(texto)
@@ -317,7 +317,7 @@ Public Class Principal
 
             Dim buff() As Byte = Convert.FromBase64String(texto)
 
-            DesencriptarStringAnterior = UnicodeEncoding.ASCII.GetString(encrypt.TransformFinalBlock(buff, 0, buff.Length))
+            DesencriptarStringAnterior = Encoding.ASCII.GetString(encrypt.TransformFinalBlock(buff, 0, buff.Length))
         End If
     End Function
 
